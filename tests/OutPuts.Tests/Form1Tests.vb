@@ -34,8 +34,10 @@ Public Class Form1Tests
 
     ' Shows a new Form1 (Load runs); every message box that comes is kept as "title: text" and closed.
     Private Function Open() As Form
-        closer = New Timer() With {.Interval = 50}
-        closer.Start()
+        If closer Is Nothing Then
+            closer = New Timer() With {.Interval = 50}
+            closer.Start()
+        End If
         Dim form As New OutPuts.Form1()
         form.Show()
         Application.DoEvents()
